@@ -190,8 +190,8 @@ Public Class M3Interface
         End Try
         ' Releases the COM references so the job objects are freed without waiting for garbage
         ' collection.
-        If M3JobMgr IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(M3JobMgr)
-        If M3Job IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(M3Job)
+        If M3JobMgr IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(M3JobMgr) Then Runtime.InteropServices.Marshal.ReleaseComObject(M3JobMgr)
+        If M3Job IsNot Nothing AndAlso Runtime.InteropServices.Marshal.IsComObject(M3Job) Then Runtime.InteropServices.Marshal.ReleaseComObject(M3Job)
         Return bResult
     End Function
     ''' <summary>

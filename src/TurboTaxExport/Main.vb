@@ -30,8 +30,8 @@ Module Main
     Dim OutputPath As String = ""
     Dim UploadPath As String = ""
     Dim StagingPath As String = ""
-    ReadOnly TestOAuthURL As String = "https://oauth-e2e.platform.intuit.com"
-    ReadOnly TestUploadURL As String = "https://processbulkimport-e2e.api.intuit.com"
+    ReadOnly TestOAuthURL As String = My.Settings.TestOAuthURL
+    ReadOnly TestUploadURL As String = My.Settings.TestUploadURL
     ReadOnly ProdOAuthURL As String = "https://oauth.platform.intuit.com"
     ReadOnly ProdUploadURL As String = "https://processbulkimport.api.intuit.com"
 
