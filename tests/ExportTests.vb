@@ -63,6 +63,23 @@ Public Class ExportTests
         Return result.Item2.Trim
     End Function
 
+    ''' <summary>The README's start command, run as a user runs it, from empty export and upload folders.</summary>
+    Shared Function Export(ParamArray env() As String) As Tuple(Of Integer, String)
+        For Each folder As String In {"export", "uploads"}
+            If Directory.Exists(Path.Combine(RunFolder, folder)) Then Directory.Delete(Path.Combine(RunFolder, folder), True)
+        Next
+        Directory.CreateDirectory(Path.Combine(RunFolder, "uploads"))
+        Return RunProcess("bash", {Path.Combine(RunFolder, "../run")}, env)
+    End Function
+
+    Shared Function Mails() As String()
+        Return Directory.GetFiles(Path.Combine(RunFolder, "mail", "new"))
+    End Function
+
+    Shared Function ExportLog() As String
+        Return File.ReadAllText(Directory.GetFiles(Path.Combine(RunFolder, "export", "Log")).Single)
+    End Function
+
     Function Company(ByVal co As String) As Company
         Return M3.GetCompanies.First(Function(c) c.co = co)
     End Function
@@ -142,5 +159,58 @@ Public Class ExportTests
         Assert.Equal("12/01/2026 08:00:00", Psql("-c", "SELECT options FROM CService WHERE co = 'CO100'"))
         Psql("-c", "UPDATE CService SET endDate = now() - interval '1 day' WHERE co = 'CO200'")
         Assert.False(M3.UpdateCompanyService(inactive, "12/01/2026 08:00:00"))
+    End Sub
+
+    <Fact>
+    Sub UploadFileSendsTheZip()
+        Dim folder As String = Path.Combine(RunFolder, "tests", "Upload")
+        Directory.CreateDirectory(folder)
+        SetMainField("UploadPath", folder)
+        Dim zip As Byte() = Guid.NewGuid.ToByteArray
+        File.WriteAllBytes(Path.Combine(folder, "EFW2-PelleNo-Test-CO100.ZIP"), zip)
+        Assert.True(Main.UploadFile("CO100"))
+        Assert.Equal(zip, File.ReadAllBytes(Path.Combine(RunFolder, "uploads", "EFW2-PelleNo-Test-CO100.ZIP")))
+    End Sub
+
+    <Fact>
+    Sub ExportRunsEndToEnd()
+        Dim started As Date = Date.Now.AddSeconds(-1)
+        Dim mailsBefore As String() = Mails()
+        Dim result = Export()
+        Assert.Equal(0, result.Item1)
+        Dim log As String = ExportLog()
+        Assert.Contains("List Eligible Companies" & vbLf & "  Company: CO100 - Parent One" & vbLf & "  Company: CO200 - Parent Two" & vbLf & "*****", log)
+        Assert.Contains("Created files for 3 W2s" & vbLf & "Process complete", log)
+        Dim upload As String = Directory.GetFiles(Path.Combine(RunFolder, "uploads")).Single
+        Assert.Equal("EFW2-PelleNo-Test-CO100.ZIP", Path.GetFileName(upload))
+        Using zip As ZipArchive = ZipFile.OpenRead(upload)
+            Assert.Equal({"CO100_IntuitW2.csv", "W2_Co_CO100_EIN_11-1111111.TXT"}, zip.Entries.Select(Function(e) e.Name).OrderBy(Function(n) n))
+        End Using
+        ' CO200 has no W-2 lines: it is marked without an upload, with the same run start.
+        Dim options As String() = Psql("-c", "SELECT options FROM CService WHERE co IN ('CO100', 'CO200')").Split(CChar(vbLf))
+        Assert.Equal(options(0), options(1))
+        Assert.InRange(CDate(options(0)), started, Date.Now)
+        Dim mail As String = File.ReadAllText(Mails.Except(mailsBefore).Single)
+        Assert.Contains("Provider: EFW2-PelleNo-Test" & vbLf & "Provider Id: M3TEST" & vbLf & log, mail.Replace(vbCr, ""))
+    End Sub
+
+    <Fact>
+    Sub ExportLeavesCompaniesPastMaxProcessTime()
+        Dim result = Export("MAX_PROCESS_TIME=-1")
+        Assert.Equal(0, result.Item1)
+        Assert.DoesNotContain("Running MMREF job", ExportLog)
+        Assert.Empty(Directory.GetFiles(Path.Combine(RunFolder, "uploads")))
+    End Sub
+
+    <Fact>
+    Sub RefusedLoginEndsInTheErrorHandler()
+        Dim mailsBefore As String() = Mails()
+        Dim result = Export("UPLOAD_SECRET=wrong")
+        Assert.Equal(99, result.Item1)
+        Assert.Contains("Error: (Intuit Login) Auth failed. Received HTTP Unauthorized", result.Item2)
+        Dim newMails As String() = Mails.Except(mailsBefore).Select(Function(f) File.ReadAllText(f)).ToArray
+        Assert.Equal(2, newMails.Length)
+        Assert.Contains(newMails, Function(m) m.Contains("Subject: **** TURBO TAX ERROR ****") And m.Contains("Called From: Intuit Login"))
+        Assert.Contains(newMails, Function(m) m.Contains("Subject: TurboTaxExport") And m.Contains("Uploading Zip File..."))
     End Sub
 End Class
