@@ -34,7 +34,7 @@ Module UploadService
                     Dim fileName As String = Path.GetFileName(request.Headers("Intuit_upload_filename"))
                     File.WriteAllBytes(Path.Combine(args(3), fileName), body.ToArray)
                     status = 200
-                    json = "{""status"":""stored"",""fileName"":""" & fileName & """,""providerId"":""" & request.QueryString("providerId") & """,""taxYear"":""" & request.QueryString("taxYear") & """}"
+                    json = "{""status"":""stored"",""fileName"":""" & fileName & """}"
                 End If
             End If
             Console.WriteLine(request.HttpMethod & " " & request.Url.PathAndQuery & " " & status)
