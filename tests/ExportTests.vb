@@ -115,6 +115,7 @@ Public Class ExportTests
         Dim props As String = "filename=" & output & "&specid={0}&MMRefPreparer=TP01&TransmittalReport=" & output & ".trm&MMRefYearEnd=" & PeriodEnd.ToString("MM/dd/yyyy")
         Dim results As String = "", progress As String = ""
         Assert.True(M3.CreateNewJob("CO100", String.Format(props, "SPEC-W2-1"), results, progress))
+        Assert.Contains("RW11111111150000.00", File.ReadAllText(output))
         Assert.False(M3.CreateNewJob("CO100", String.Format(props, "NO-SPEC"), results, progress))
         Assert.Contains("NO-SPEC", results)
         Assert.Contains("SpecRunner CO100", progress)
