@@ -123,6 +123,8 @@ Public Class ExportTests
 
     <Fact>
     Sub UpdateSTaxFormProcessSavesTheGivenValues()
+        ' Options that are no date count as never exported, as in GetCompanies.
+        Psql("-c", "UPDATE CService SET options = 'none' WHERE co = 'CO100'")
         Dim process As MILLSYSTEMLib.STaxFormProcess = M3.GetTaxFormProcess(Company("CO100"))
         Assert.True(M3.UpdateSTaxFormProcess(process.guidColumn, "restored", New Date(2020, 5, 6, 7, 8, 9)))
         Assert.Equal("restored|2020-05-06 07:08:09", Psql("-c", "SELECT dataField || '|' || calculationDate FROM STaxFormProcess WHERE guidColumn = '" & process.guidColumn & "'"))
@@ -135,6 +137,8 @@ Public Class ExportTests
 
     <Fact>
     Sub CreateStateFileWritesTheParentAndChildLines()
+        ' The child's W-2 was calculated after the parent's cutoff; the sample's local string ends in a separator.
+        Psql("-c", "UPDATE CTaxForm SET calculationDate = calculationDate + interval '20 minutes' WHERE co = 'CO101'")
         Dim parent As Company = Company("CO100")
         Dim counter As Integer = 0
         Main.CreateStateFile(parent, M3.GetTaxFormProcess(parent).calculationDate.AddMinutes(-30), counter)

@@ -97,14 +97,15 @@ Public Class M3Interface
         Return tpCode
     End Function
     Public Function GetTaxFormProcess(ByVal M3Company As MILLCOMPANYLib.Company) As MILLSYSTEMLib.STaxFormProcess
-        ' This default lets any calculation date pass when the service stores no options date.
+        ' This default lets any calculation date pass when the service stores no options date, or
+        ' text that is no date, as GetCompanies reads it.
         Dim dt As Date = CDate("01/01/1899")
         For Each srv As MILLCOMPANYLib.CService In M3Company.Services
             ' This matches the service on the period end, while GetCompanies matches it on today's
             ' date.
             If srv.service.ToLower = My.Settings.ServiceName.ToLower And srv.startDate <= CDate(_PeriodEnd) And srv.endDate >= CDate(_PeriodEnd) Then
                 'There is only ONE service configured between dates
-                If srv.options <> "" Then dt = CDate(srv.options)
+                If IsDate(srv.options) Then dt = CDate(srv.options)
                 Exit For
             End If
         Next
@@ -168,7 +169,7 @@ Public Class M3Interface
                 ' Job Timeout  - Most likely PROBLEM
                 Main.ErrorHandler("SpecRunner job timed out!", "CreateNewJob")
                 bResult = False
-                Return bResult
+                Exit Try
             End If
             Dim y = sState
             Select Case y
@@ -186,6 +187,7 @@ Public Class M3Interface
                     bResult = False
             End Select
         Catch ex As Exception
+            bResult = False
             Main.ErrorHandler(ex.ToString, "CreateNewJob")
         End Try
         ' Releases the COM references so the job objects are freed without waiting for garbage
@@ -204,7 +206,7 @@ Public Class M3Interface
             Dim connString As String = "Initial Catalog=" & My.Settings.M3Database _
                                      & ";Data Source=" & My.Settings.M3SQLServer _
                                      & "; Integrated Security=SSPI;"
-            Dim sqlConn As New SqlConnection(connString)
+            Using sqlConn As New SqlConnection(connString)
             Dim sqlCmd As SqlCommand = sqlConn.CreateCommand
             sqlCmd.CommandText = "UPDATE [CService]" _
                             & " SET [options] = @options" _
@@ -219,6 +221,7 @@ Public Class M3Interface
             sqlCmd.Parameters.AddWithValue("@service", If(My.Settings.ServiceName, ""))
             sqlConn.Open()
             If sqlCmd.ExecuteNonQuery > 0 Then bResult = True
+            End Using
         Catch ex As Exception
             Main.ErrorHandler(ex.ToString, "UpdateCompanyService")
         End Try

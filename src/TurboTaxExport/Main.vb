@@ -266,7 +266,7 @@ Module Main
                                         "AND (CHARINDEX('FedWages', [CTaxForm].[DataField]) > 0 OR CHARINDEX('MedWages', [CTaxForm].[DataField]) > 0 OR CHARINDEX('SSWages', [CTaxForm].[DataField]) > 0) " &
                                         "AND [CTaxForm].[periodEnd] = @periodEnd " &
                                         "AND [CTaxForm].[taxForm] = 'W2' " &
-                                        "AND [CTaxForm].[calculationDate] = @calcDate " &
+                                        "AND [CTaxForm].[calculationDate] >= @calcDate " &
                                         "AND [EInfo].[ssn] NOT IN " &
                                             "(SELECT [EInfo].[ssn] FROM [CInfo] " &
                                                 "JOIN [EInfo] On [CInfo].[co] = [EInfo].[co] " &
@@ -354,7 +354,7 @@ Module Main
                     Dim index As Integer = 0
                     LocalCd = ""
                     For Each sCode As String In LocalData
-                        If Left(sCode, 5) = "Local" And (sCode.Substring(5, 1) = "1" Or sCode.Substring(5, 1) = "2" Or sCode.Substring(5, 1) = "3" Or sCode.Substring(5, 1) = "4" Or sCode.Substring(5, 1) = "5" Or sCode.Substring(5, 1) = "6" Or sCode.Substring(5, 1) = "7" Or sCode.Substring(5, 1) = "8" Or sCode.Substring(5, 1) = "9") Then index += 1
+                        If Left(sCode, 5) = "Local" AndAlso (sCode.Substring(5, 1) = "1" Or sCode.Substring(5, 1) = "2" Or sCode.Substring(5, 1) = "3" Or sCode.Substring(5, 1) = "4" Or sCode.Substring(5, 1) = "5" Or sCode.Substring(5, 1) = "6" Or sCode.Substring(5, 1) = "7" Or sCode.Substring(5, 1) = "8" Or sCode.Substring(5, 1) = "9") Then index += 1
                     Next
                     While index >= 1
                         Dim sFoundCode As Boolean = False

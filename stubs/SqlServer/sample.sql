@@ -20,6 +20,6 @@ INSERT INTO STaxFormProcess (co, periodEnd, taxForm, calculationDate, dataField)
 INSERT INTO EInfo VALUES ('CO100', 'E1', '111-11-1111'), ('CO100', 'E2', '222-22-2222'), ('CO101', 'E1', '333-33-3333');
 INSERT INTO CTaxForm SELECT co, id, periodEnd, 'W2', calculated - interval '30 minutes', dataField, box14, state, local FROM sample, (VALUES
   ('CO100', 'E1', 'FedWages=50000.00&MedWages=50000.00&SSWages=50000.00&Def401k=2500.00&EmpHealth=6000.00', 'code1=SDI&SDI=123.45',
-   'State1=NY&NYWages=50000.00&NYEIN=123456789&NYWithheld=2500.00', 'Local1=NYC0001&NYC0001Wages=50000.00&NYC0001Withheld=1000.00&Local1Description=New  York   City'),
+   'State1=NY&NYWages=50000.00&NYEIN=123456789&NYWithheld=2500.00', 'Local1=NYC0001&NYC0001Wages=50000.00&NYC0001Withheld=1000.00&Local1Description=New  York   City&'),
   ('CO100', 'E2', 'FedWages=30000.00&MedWages=30000.00', NULL, 'State1=NJ&NJWages=30000.00&NJEIN=987654321&NJWithheld=900.00', NULL),
   ('CO101', 'E1', 'FedWages=20000.00&Def401k=1000.00', NULL, 'State1=NY&NYWages=20000.00&NYEIN=123456789&NYWithheld=800.00', NULL)) AS w(co, id, dataField, box14, state, local);
