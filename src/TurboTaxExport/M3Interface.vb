@@ -207,20 +207,20 @@ Public Class M3Interface
                                      & ";Data Source=" & My.Settings.M3SQLServer _
                                      & "; Integrated Security=SSPI;"
             Using sqlConn As New SqlConnection(connString)
-            Dim sqlCmd As SqlCommand = sqlConn.CreateCommand
-            sqlCmd.CommandText = "UPDATE [CService]" _
-                            & " SET [options] = @options" _
-                            & " WHERE [co] = @co" _
-                            & " AND [service] = @service" _
-                            & " AND [startDate] <= GETDATE()" _
-                            & " AND [endDate] >= GETDATE()"
-            ' Null arguments are sent as empty strings, since AddWithValue cannot take Nothing as
-            ' a parameter value.
-            sqlCmd.Parameters.AddWithValue("@options", If(newOptions, ""))
-            sqlCmd.Parameters.AddWithValue("@co", If(M3Company.co, ""))
-            sqlCmd.Parameters.AddWithValue("@service", If(My.Settings.ServiceName, ""))
-            sqlConn.Open()
-            If sqlCmd.ExecuteNonQuery > 0 Then bResult = True
+                Dim sqlCmd As SqlCommand = sqlConn.CreateCommand
+                sqlCmd.CommandText = "UPDATE [CService]" _
+                                & " SET [options] = @options" _
+                                & " WHERE [co] = @co" _
+                                & " AND [service] = @service" _
+                                & " AND [startDate] <= GETDATE()" _
+                                & " AND [endDate] >= GETDATE()"
+                ' Null arguments are sent as empty strings, since AddWithValue cannot take Nothing as
+                ' a parameter value.
+                sqlCmd.Parameters.AddWithValue("@options", If(newOptions, ""))
+                sqlCmd.Parameters.AddWithValue("@co", If(M3Company.co, ""))
+                sqlCmd.Parameters.AddWithValue("@service", If(My.Settings.ServiceName, ""))
+                sqlConn.Open()
+                If sqlCmd.ExecuteNonQuery > 0 Then bResult = True
             End Using
         Catch ex As Exception
             Main.ErrorHandler(ex.ToString, "UpdateCompanyService")
