@@ -171,8 +171,7 @@ Public Class M3Interface
                 bResult = False
                 Exit Try
             End If
-            Dim y = sState
-            Select Case y
+            Select Case sState
                 Case "done"
                     bResult = True
                     results = ""

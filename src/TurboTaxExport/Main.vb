@@ -138,7 +138,6 @@ Module Main
 
         Dim ProcessStart As Date = Date.Now
         Dim ProcessEnd As Date = Date.Now
-        Dim iCompanyNumDaysBack As Integer = 0
 
         Dim TPCode As String = M3.GetTPCode
 
@@ -155,7 +154,6 @@ Module Main
                 Dim sTaxForm As STaxFormProcess = M3.GetTaxFormProcess(M3Company)
                 Dim CalcDate As Date = sTaxForm.calculationDate
                 Dim sDatefield As String = sTaxForm.dataField
-                Dim sGuidcolumn As String = sTaxForm.guidColumn
                 Dim sTransmittalReport As String = ""
                 Dim SpecId As String = M3.GetTaxSpecID(M3Company.co)
                 '   Output File for 1st Step
@@ -399,10 +397,8 @@ Module Main
                     Dim DataFieldName As String = ""
                     Dim DataFieldValue As String = ""
                     Dim W2BoxCode As String = ""
-                    Dim NumToLook As Integer = 1
                     Dim sDataField As String = ""
                     Dim dt = ds1.Tables(0)
-                    Dim receiving_server_cnt As Integer = 0
                     For Each boxval As String In BoxData
                         sDataField = boxval
                         For Each dr1 As DataRow In dt.Rows
@@ -432,7 +428,7 @@ Module Main
 
                     W2EE_W_Box14_Data = W2EE_W_Box14.Split("&")
 
-                    Dim index As New Integer
+                    Dim index As Integer = 0
                     For Each sCode As String In W2EE_W_Box14_Data
                         If Left(sCode, 4) = "code" Then index += 1
                     Next
