@@ -24,7 +24,7 @@ Module Main
     ReadOnly TaxYear As String = If(Date.Now.Month = 12, Date.Now.Year, Date.Now.Year - 1).ToString
     Dim M3 As M3Interface = Nothing
     Dim CompanyList As List(Of MILLCOMPANYLib.Company) = Nothing
-    Dim sTotCountW2s As Integer = 0
+    Dim iTotCountW2s As Integer = 0
     '   All Class Dimension Statements
     Dim LogPath As String = ""
     Dim OutputPath As String = ""
@@ -41,14 +41,14 @@ Module Main
     Dim sEmailPassword As String = "<SENDGRID_API_KEY>"
     Dim sEmailServer As String = "smtp.sendgrid.net"
     Dim iEmailPort As Integer = 587
-    Dim sUseSSL As Boolean = True
+    Dim bUseSSL As Boolean = True
 
     Sub Main()
 
         If My.Settings.EmailServerName.Trim <> String.Empty And My.Settings.EmailServerPort > 0 Then
             sEmailServer = My.Settings.EmailServerName.Trim
             iEmailPort = My.Settings.EmailServerPort
-            sUseSSL = My.Settings.EmailUseSSL
+            bUseSSL = My.Settings.EmailUseSSL
             If My.Settings.EmailUserName.Trim <> String.Empty Then sEmailUserName = Crypto.Decrypt(My.Settings.EmailUserName.Trim)
             If My.Settings.EmailPassword.Trim <> String.Empty Then sEmailPassword = Crypto.Decrypt(My.Settings.EmailPassword.Trim)
         End If
@@ -101,12 +101,12 @@ Module Main
         M3 = New M3Interface(sPeriodEnd)
         ProcessCompanies()
 
-        _swLog.WriteLine("Created files for " & sTotCountW2s & " W2s")
+        _swLog.WriteLine("Created files for " & iTotCountW2s & " W2s")
 
         _swLog.WriteLine("Process complete - " & Date.Now.ToShortDateString & " " & Date.Now.ToShortTimeString)
         _swLog.Close()
 
-        If sTotCountW2s > 0 Then SendEmail(True)
+        If iTotCountW2s > 0 Then SendEmail(True)
 
     End Sub
     Sub GetCompanies()
@@ -153,29 +153,29 @@ Module Main
 
                 Dim sTaxForm As STaxFormProcess = M3.GetTaxFormProcess(M3Company)
                 Dim CalcDate As Date = sTaxForm.calculationDate
-                Dim sDatefield As String = sTaxForm.dataField
-                Dim sTransmittalReport As String = ""
+                Dim sDataField As String = sTaxForm.dataField
+                Dim sProps As String = ""
                 Dim SpecId As String = M3.GetTaxSpecID(M3Company.co)
                 '   Output File for 1st Step
                 Dim sPropsRawOutputFile As String = Path.Combine(OutputPath, "W2_Co_" & M3Company.co & "_EIN_" & Trim(M3Company.ein) & ".TXT")
                 Dim sStagedTRM As String = Path.Combine(StagingPath, "W2_Co_" & M3Company.co & "_EIN_" & Trim(M3Company.ein) & "_TRM.TXT")
 
                 '   ****** Run MMRef *****
-                sTransmittalReport = String.Format("MMRefSubmittalType=0&filename={0}", sPropsRawOutputFile)
-                sTransmittalReport &= "&MMRefState=&MMRefFileType=&MMRefMaxSize=1400000&distributiontype=FILE&specid="
-                sTransmittalReport &= SpecId
-                sTransmittalReport &= "&MMRefSkipMQGE=0&path=\&MMRefFileLocation=\&job="
-                sTransmittalReport &= "&MMRefPreparer=" & TPCode.Trim & "&TransmittalReport=" & sStagedTRM
-                sTransmittalReport &= "&MMRefPrinter=&MMRefCompanies=%7C" & M3Company.co & "%7C&MMRefYearEnd=" & sPeriodEnd
+                sProps = String.Format("MMRefSubmittalType=0&filename={0}", sPropsRawOutputFile)
+                sProps &= "&MMRefState=&MMRefFileType=&MMRefMaxSize=1400000&distributiontype=FILE&specid="
+                sProps &= SpecId
+                sProps &= "&MMRefSkipMQGE=0&path=\&MMRefFileLocation=\&job="
+                sProps &= "&MMRefPreparer=" & TPCode.Trim & "&TransmittalReport=" & sStagedTRM
+                sProps &= "&MMRefPrinter=&MMRefCompanies=%7C" & M3Company.co & "%7C&MMRefYearEnd=" & sPeriodEnd
 
                 _swLog.WriteLine("Running MMREF job...")
 
                 Dim sResults As String = ""
                 Dim sProgressLog As String = ""
-                Dim bMMRefSuccess As Boolean = M3.CreateNewJob(M3Company.co, sTransmittalReport, sResults, sProgressLog)
+                Dim bMMRefSuccess As Boolean = M3.CreateNewJob(M3Company.co, sProps, sResults, sProgressLog)
 
                 '   Update calculation date in stax form process
-                M3.UpdateSTaxFormProcess(sTaxForm.guidColumn, sDatefield, CalcDate)
+                M3.UpdateSTaxFormProcess(sTaxForm.guidColumn, sDataField, CalcDate)
 
                 For Each s As String In Directory.GetFiles(StagingPath, "*_TRM.TXT")
                     Try
@@ -198,14 +198,14 @@ Module Main
                         _swLog.WriteLine("Creating Zip File...")
                         If CreateZipFile(M3Company.co) Then
                             _swLog.WriteLine("Uploading Zip File...")
-                            Dim sUploadSuccess As Boolean = UploadFile(M3Company.co)
-                            If sUploadSuccess Then M3.UpdateCompanyService(M3Company, ProcessStart)
+                            Dim bUploadSuccess As Boolean = UploadFile(M3Company.co)
+                            If bUploadSuccess Then M3.UpdateCompanyService(M3Company, ProcessStart)
                         End If
                     Else
                         M3.UpdateCompanyService(M3Company, ProcessStart)
                     End If
                 Else
-                    _swLog.WriteLine("MMREF job errored out for company " & M3Company.co & " - " & M3Company.name & vbCrLf & "Results: " & sResults & vbCrLf & "Props: " & sTransmittalReport & vbCrLf & "Progress Log: " & sProgressLog)
+                    _swLog.WriteLine("MMREF job errored out for company " & M3Company.co & " - " & M3Company.name & vbCrLf & "Results: " & sResults & vbCrLf & "Props: " & sProps & vbCrLf & "Progress Log: " & sProgressLog)
                 End If
 
             Catch ex As Exception
@@ -225,7 +225,7 @@ Module Main
         Next
 
     End Sub
-    Sub CreateStateFile(M3Company As MILLCOMPANYLib.Company, CalcDate As String, ByRef sCompanyCountW2s As Integer)
+    Sub CreateStateFile(M3Company As MILLCOMPANYLib.Company, CalcDate As String, ByRef iCompanyCountW2s As Integer)
         '   2017-Dec-12 - Changes for New M3 Schema
         Try
             Dim sOutputFile As String = Path.Combine(My.Settings.RootPath, "Output", M3Company.co & "_IntuitW2.csv")
@@ -296,8 +296,8 @@ Module Main
             Dim W2EE_W_Box14_Data(20) As String
             While dr.Read()
                 '   Increase the count of W2s produced total and for this company
-                sTotCountW2s += 1
-                sCompanyCountW2s += 1
+                iTotCountW2s += 1
+                iCompanyCountW2s += 1
 
                 EIN = IIf(IsDBNull(dr.Item("EIN")), Space(9), dr.Item("EIN"))
                 SSN = Replace(IIf(IsDBNull(dr.Item("SSN")), Space(9), dr.Item("SSN")), "-", "")
@@ -317,14 +317,14 @@ Module Main
                         If Left(sCode, 5) = "State" Then index += 1
                     Next
                     While index >= 1
-                        Dim sFoundCode As Boolean = False
+                        Dim bFoundCode As Boolean = False
                         For Each sCode As String In TaxData
                             If Left(sCode, 7) = "State" & index & "=" Then
                                 StateCd = Right(sCode, 2)
-                                sFoundCode = True
+                                bFoundCode = True
                             End If
                         Next
-                        If sFoundCode Then
+                        If bFoundCode Then
                             '   Okay, got something.  Now I need to find the state wages, EIN and withholding assocaited with this State
                             Dim sStateEIN As String = ""
                             Dim sStateWithheld As String = ""
@@ -355,14 +355,14 @@ Module Main
                         If Left(sCode, 5) = "Local" AndAlso (sCode.Substring(5, 1) = "1" Or sCode.Substring(5, 1) = "2" Or sCode.Substring(5, 1) = "3" Or sCode.Substring(5, 1) = "4" Or sCode.Substring(5, 1) = "5" Or sCode.Substring(5, 1) = "6" Or sCode.Substring(5, 1) = "7" Or sCode.Substring(5, 1) = "8" Or sCode.Substring(5, 1) = "9") Then index += 1
                     Next
                     While index >= 1
-                        Dim sFoundCode As Boolean = False
+                        Dim bFoundCode As Boolean = False
                         For Each sCode As String In LocalData
                             If Left(sCode, 7) = "Local" & index & "=" Then
                                 LocalCd = Right(sCode, 7)
-                                sFoundCode = True
+                                bFoundCode = True
                             End If
                         Next
-                        If sFoundCode Then
+                        If bFoundCode Then
                             '   Okay, got something.  Now I need to find the local wages, EIN, withholding and description
                             Dim sLocalEIN As String = ""
                             Dim sLocalWithheld As String = ""
@@ -434,17 +434,17 @@ Module Main
                     Next
 
                     While index > 0
-                        Dim sFoundCode As Boolean = False
+                        Dim bFoundCode As Boolean = False
                         Dim sCode As String = ""
                         Dim sCodeValue As String = ""
 
                         For Each sCodeField As String In W2EE_W_Box14_Data
                             If Left(sCodeField, 6) = "code" & index & "=" Then
                                 sCode = sCodeField.Substring(6)
-                                sFoundCode = True
+                                bFoundCode = True
                             End If
                         Next
-                        If sFoundCode = True Then
+                        If bFoundCode = True Then
                             For Each sCodeField As String In W2EE_W_Box14_Data
                                 If Left(sCodeField, Len(sCode)) = sCode Then sCodeValue = sCodeField.Substring(Len(sCode) + 1)
                             Next
@@ -469,7 +469,7 @@ Module Main
                 End If
             End While
 
-            _swLog.WriteLine("Created " & sCompanyCountW2s & " W-2s for company " & M3Company.co & " - " & M3Company.name)
+            _swLog.WriteLine("Created " & iCompanyCountW2s & " W-2s for company " & M3Company.co & " - " & M3Company.name)
 
             OutputFile.Close()
             dr.Close()
@@ -559,8 +559,8 @@ Module Main
                     sToken = rss.SelectToken("access_token").ToString
                     bLoggedIn = True
                 Else
-                    Dim ex As String = $"Auth failed. Received HTTP {rm.StatusCode}"
-                    ErrorHandler(ex, "Intuit Login")
+                    Dim sError As String = $"Auth failed. Received HTTP {rm.StatusCode}"
+                    ErrorHandler(sError, "Intuit Login")
                 End If
             Catch ex As Exception
                 ErrorHandler(ex.ToString, "Intuit Login")
@@ -589,9 +589,9 @@ Module Main
                         bFileUploaded = True
                         _swLog.WriteLine("Upload Successful")
                     Else
-                        Dim ex As String = $"Upload failed. Received HTTP {retMsg.StatusCode}"
+                        Dim sError As String = $"Upload failed. Received HTTP {retMsg.StatusCode}"
                         _swLog.WriteLine($"Upload failed. Received HTTP {retMsg.StatusCode}")
-                        ErrorHandler(ex, "File Upload")
+                        ErrorHandler(sError, "File Upload")
                     End If
 
                 Catch ex As Exception
@@ -622,7 +622,7 @@ Module Main
             .UseDefaultCredentials = False
             .Credentials = New NetworkCredential(sEmailUserName, sEmailPassword)
             .Port = iEmailPort
-            .EnableSsl = sUseSSL
+            .EnableSsl = bUseSSL
             .Host = sEmailServer
             .DeliveryMethod = SmtpDeliveryMethod.Network
         End With
